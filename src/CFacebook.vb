@@ -145,8 +145,8 @@ Partial Public Class CFacebook
 
         Call PSDebug.EnterMethod()
 
-        ' A message is required even for picture posts, because it becomes the caption.
-        If String.IsNullOrEmpty(Message) Then
+        ' A message is required only for text posts; a picture may go up without a caption.
+        If String.IsNullOrEmpty(Message) AndAlso Not IO.File.Exists(LocalImagePath) Then
             Call PSDebug.ExitMethod("Message is empty")
             Return False
         End If
@@ -279,21 +279,19 @@ Partial Public Class CFacebook
 
             Dim img As Image = Image.FromFile(LocalImagePath)
 
-            ' Width over the limit sets the factor from width alone, and only otherwise from
-            ' height. Example: 1920x1080 gives 960/1920 = 0.5, so the picture becomes 960x540.
+            ' The smaller of the width and height factors brings both sides within the limit.
+            ' Example: 1920x1080 gives 960/1920 = 0.5 (960x540); 1000x2000 gives 0.48 (480x960).
             If img.Height > Me.FB_MAX_IMG_SIZE Or img.Width > Me.FB_MAX_IMG_SIZE Then
                 'Need to reduce image size
                 Dim x As Double
-                Dim xX, xY As Double
+                Dim xX As Double = 1, xY As Double = 1
                 If img.Width > Me.FB_MAX_IMG_SIZE Then
                     xX = Me.FB_MAX_IMG_SIZE / img.Width
-                ElseIf img.Height > Me.FB_MAX_IMG_SIZE Then
-                    xY = Me.FB_MAX_IMG_SIZE / img.Height
-                Else
-                    xX = 1
-                    xY = 1
                 End If
-                If xX > xY Then
+                If img.Height > Me.FB_MAX_IMG_SIZE Then
+                    xY = Me.FB_MAX_IMG_SIZE / img.Height
+                End If
+                If xX < xY Then
                     x = xX
                 Else
                     x = xY
@@ -377,6 +375,19 @@ Partial Public Class CFacebook
         Call PSDebug.Append("Finish CFacebook.WriteRegAccessTokens", DebugMode.Normal, DebugIndent.Outdent)
     End Sub
 
+    Private Sub ReadRegAccessTokens()
+        Call PSDebug.Append("Start CFacebook.ReadRegAccessTokens", DebugMode.Normal, DebugIndent.Indent)
+        Try
+            ' A missing or unreadable value leaves no token and no expiry, so Initialise signs in.
+            mstr_AccessToken = My.Computer.Registry.GetValue(Me.mstrAuthRegKey, "AccessToken", "")
+            mdat_TokenExpiry = Date.SpecifyKind(CDate(My.Computer.Registry.GetValue(Me.mstrAuthRegKey, "AccessTokenExpires", Nothing)), DateTimeKind.Utc).ToLocalTime
+        Catch ex As Exception
+            mstr_AccessToken = ""
+            mdat_TokenExpiry = Nothing
+        End Try
+        Call PSDebug.Append("Finish CFacebook.ReadRegAccessTokens - Expires: " & Me.mdat_TokenExpiry, DebugMode.Normal, DebugIndent.Outdent)
+    End Sub
+
     Public Property ConsumerKey As String
         Get
             Return mstr_ConsumerKey
@@ -441,6 +452,19 @@ Partial Public Class CFacebook
 
     Public Sub New()
 
+    End Sub
+
+    Protected Overrides Sub Finalize()
+        ' Deletes the temp copies that FillImageParameters saved.
+        If Me.mTempFiles IsNot Nothing Then
+            For Each TmpImage As String In Me.mTempFiles
+                Try
+                    IO.File.Delete(TmpImage)
+                Catch ex As Exception
+                End Try
+            Next
+        End If
+        MyBase.Finalize()
     End Sub
 
 End Class
