@@ -33,7 +33,12 @@ Public Class EditTests
     ''' <summary>
     ''' Shows the dialog as the start sets it up, then clicks Post; a refusal's message is answered.
     ''' </summary>
-    Private Function ClickPost(ByVal Text As String, ByVal HasImage As Boolean, ByVal OnPage As Boolean, ByRef Refused As Boolean) As DialogResult
+    <Theory>
+    <InlineData("Hello", False, False, True)>
+    <InlineData("", True, False, True)>
+    <InlineData("Hello", False, True, False)>
+    <InlineData(" ", False, False, False)>
+    Public Sub Post_TakesTextOrAPicture_RefusesPageWithNoPageChosenOrNothingToPost(ByVal Text As String, ByVal HasImage As Boolean, ByVal OnPage As Boolean, ByVal Accepted As Boolean)
         Using frm As New frmEdit With {.HasImage = HasImage}, answer As Timer = StandIn.WhenShown("MessageBoxForm", Sub(box) box.Close())
             frm.SetText(Text)
             frm.cboPages.Items.Add("Chess Club")
@@ -43,27 +48,9 @@ Public Class EditTests
             frm.optWall.Checked = Not OnPage
             Assert.Equal(OnPage, frm.cboPages.Enabled)
             frm.btnPost.PerformClick()
-            Refused = frm.Visible
-            Return frm.DialogResult
+            Assert.Equal(Accepted, frm.DialogResult = DialogResult.OK)
+            Assert.Equal(Accepted, Not frm.Visible)
         End Using
-    End Function
-
-    <Theory>
-    <InlineData("Hello", False, False)>
-    <InlineData("", True, False)>
-    Public Sub Post_TextOrPicture_GivesOK(ByVal Text As String, ByVal HasImage As Boolean, ByVal OnPage As Boolean)
-        Dim refused As Boolean
-        Assert.Equal(DialogResult.OK, ClickPost(Text, HasImage, OnPage, refused))
-        Assert.False(refused)
-    End Sub
-
-    <Theory>
-    <InlineData("Hello", False, True)>
-    <InlineData(" ", False, False)>
-    Public Sub Post_PageWithNoPageChosenOrNothingToPost_IsRefused(ByVal Text As String, ByVal HasImage As Boolean, ByVal OnPage As Boolean)
-        Dim refused As Boolean
-        Assert.NotEqual(DialogResult.OK, ClickPost(Text, HasImage, OnPage, refused))
-        Assert.True(refused)
     End Sub
 
 End Class
