@@ -3,7 +3,7 @@
 
 ''' <summary>
 ''' A stand-in account in a folder of its own for the SDK stand-in, and a token stored under the
-''' program's registry key, as stubs/signin leaves it.
+''' program's registry key, as a finished sign-in leaves it.
 ''' </summary>
 Public Class StandIn
     Implements IDisposable

@@ -29,7 +29,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub Start_UnsupportedPicture_IsNamedAndNothingOpens()
+    Public Sub Start_UnsupportedPicture_IsRefusedAndNothingOpens()
         Dim shown As New List(Of String)
         Using account As New StandIn, answer As Timer = StandIn.WhenShown("MessageBoxForm", Sub(box) box.Close())
             Using StandIn.WhenShown("frmEdit",
