@@ -41,6 +41,8 @@ Partial Public Class CFacebook
 
         Call PSDebug.EnterMethod()
 
+        Dim bSuccess As Boolean
+
         Try
 
             Dim authUri As String
@@ -76,16 +78,16 @@ Partial Public Class CFacebook
             ' The token is saved so the next Initialise can reuse it until it is within an hour of
             ' expiring.
             Call Me.WriteRegAccessTokens()
+            bSuccess = True
 
         Catch ex As Exception
             Call PSDebug.Append(ex.Message, DebugMode.Normal, DebugIndent.None)
+            mstr_LastError = ex.Message
         End Try
 
         Call PSDebug.ExitMethod()
 
-        ' Callers get True whenever the dialog was not cancelled; exceptions above are only
-        ' logged.
-        Return True
+        Return bSuccess
 
     End Function
 
@@ -156,32 +158,31 @@ Partial Public Class CFacebook
 
         Dim params As New Dictionary(Of String, Object)
 
-        ' A path that does not exist turns the call into a plain text post rather than failing.
-        If IO.File.Exists(LocalImagePath) Then
-            If Not FillImageParameters(LocalImagePath, Message, params) Then
-                Call PSDebug.ExitMethod("FillImageParameters failed.")
-                Return False
+        Try
+
+            ' A path that does not exist turns the call into a plain text post rather than failing.
+            If IO.File.Exists(LocalImagePath) Then
+                If Not FillImageParameters(LocalImagePath, Message, params) Then
+                    Call PSDebug.ExitMethod("FillImageParameters failed.")
+                    Return False
+                End If
+                params.Add("caption", Message)
+            Else
+                params.Add("message", Message)
             End If
-            params.Add("caption", Message)
             If PageID <> 0 Then
                 'Have to get the access token for this page to post to it...
                 Dim fb As New FacebookClient(mstr_AccessToken)
                 ' Posting to a page needs the page's own token, so one is requested on every
-                ' picture post to a page.
+                ' post to a page.
                 Dim oToken As Object = _
                     fb.Get(PageID & "?fields=access_token&scope=manage_pages,publish_pages")
                 _token = oToken("access_token")
             Else
                 _token = mstr_AccessToken
             End If
-        Else
-            params.Add("message", Message)
-            _token = mstr_AccessToken
-        End If
 
-        Dim fbClient As New FacebookClient(_token)
-
-        Try
+            Dim fbClient As New FacebookClient(_token)
 
             If PageID = 0 Then
                 ' Post a regular item to the user's wall.
@@ -299,7 +300,9 @@ Partial Public Class CFacebook
                 Call PSDebug.Append("Scaling image to " & Int(img.Width * x) & "x" & Int(img.Height * x), DebugMode.Normal, DebugIndent.None)
                 ' The Double sizes are rounded to Integer here, while the log line above truncates
                 ' with Int, so the logged size can be one pixel smaller than the result.
-                img = img.GetThumbnailImage(img.Width * x, img.Height * x, AddressOf ThumbAbort, IntPtr.Zero)
+                Dim thumb As Image = img.GetThumbnailImage(img.Width * x, img.Height * x, AddressOf ThumbAbort, IntPtr.Zero)
+                img.Dispose()
+                img = thumb
             End If
 
             'Have to save a copy of the file in the temp folder, because GDI+/Imaging system supposedly
@@ -321,12 +324,14 @@ Partial Public Class CFacebook
             ' The upload keeps the original file name even though the bytes come from the temp
             ' copy.
             fbStream.FileName = IO.Path.GetFileName(LocalImagePath)
-            fbStream.SetValue(IO.File.OpenRead(TmpImage))
+            ' The bytes are read into memory, so the temp copy is not held open for the next save.
+            fbStream.SetValue(New IO.MemoryStream(IO.File.ReadAllBytes(TmpImage)))
 
             params.Add("source", fbStream)
             ' These are the sizes after any scaling.
             params.Add("width", img.Width)
             params.Add("height", img.Height)
+            img.Dispose()
         End If
 
         Call PSDebug.Append("Finish " & System.Reflection.MethodBase.GetCurrentMethod().Name, DebugMode.Normal, DebugIndent.Outdent)

@@ -13,14 +13,15 @@ Public Class PostTests
     End Sub
 
     <Theory>
-    <InlineData(0, "/me/feed")>
-    <InlineData(2002, "2002/feed")>
-    Public Sub Post_Text_LandsOnTheWallOrThePage(ByVal PageID As Decimal, ByVal Path As String)
+    <InlineData(0, "/me/feed", "1001")>
+    <InlineData(2002, "2002/feed", "2002")>
+    Public Sub Post_Text_LandsOnTheWallOrThePage(ByVal PageID As Decimal, ByVal Path As String, ByVal From As String)
         Using account As New StandIn
             Assert.True(account.Connect().Post("Hello there", "", PageID))
             Dim post As JObject = account.LastPost()
             Assert.Equal(Path, post.Value(Of String)("path"))
             Assert.Equal("Hello there", post.Value(Of String)("message"))
+            Assert.Equal(From, post.Value(Of String)("from"))
         End Using
     End Sub
 
@@ -39,6 +40,22 @@ Public Class PostTests
             Using img As Image = Image.FromFile(picturePath)
                 Assert.Equal(New Size(ToWidth, ToHeight), img.Size)
                 Assert.Equal(If(Format = "png", Imaging.ImageFormat.Png, Imaging.ImageFormat.Jpeg), img.RawFormat)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Post_SecondPictureInOneSession_ArrivesToo()
+        Using account As New StandIn
+            Dim fb As CFacebook = account.Connect()
+            Assert.True(fb.Post("First", account.Picture("first.png", 64, 64)))
+            ' The next save writes the same temp copy, which Windows allows only when nothing holds it open.
+            IO.File.Open(IO.Path.Combine(IO.Path.GetTempPath, "img.png"), IO.FileMode.Open, IO.FileAccess.Write).Dispose()
+            Assert.True(fb.Post("Second", account.Picture("second.png", 32, 16)))
+            Dim picturePath As String = Nothing
+            Assert.Equal("Second", account.LastPost(picturePath).Value(Of String)("caption"))
+            Using img As Image = Image.FromFile(picturePath)
+                Assert.Equal(New Size(32, 16), img.Size)
             End Using
         End Using
     End Sub
@@ -71,11 +88,13 @@ Public Class PostTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub Post_WithATokenTheAccountDoesNotHold_FailsWithTheReason()
+    <Theory>
+    <InlineData(0, Nothing)>
+    <InlineData(2001, "bread.png")>
+    Public Sub Post_WithATokenTheAccountDoesNotHold_FailsWithTheReason(ByVal PageID As Decimal, ByVal Picture As String)
         Using account As New StandIn("STALE-TOKEN")
             Dim fb As CFacebook = account.Connect()
-            Assert.False(fb.Post("Hello"))
+            Assert.False(fb.Post("Hello", If(Picture Is Nothing, "", account.Picture(Picture, 64, 64)), PageID))
             Assert.Contains("Invalid OAuth access token", fb.LastError)
         End Using
     End Sub

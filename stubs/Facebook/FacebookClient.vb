@@ -61,7 +61,6 @@ Public Class FacebookClient
                 Using picture As IO.Stream = IO.File.Create(IO.Path.Combine(folder, id & "." & media.ContentType.Split("/"c).Last))
                     media.mStream.CopyTo(picture)
                 End Using
-                media.mStream.Dispose()
             Else
                 record(param.Key) = JToken.FromObject(param.Value)
             End If
