@@ -282,15 +282,15 @@ Partial Public Class CFacebook
 
             ' The smaller of the width and height factors brings both sides within the limit.
             ' Example: 1920x1080 gives 960/1920 = 0.5 (960x540); 1000x2000 gives 0.48 (480x960).
-            If img.Height > Me.FB_MAX_IMG_SIZE Or img.Width > Me.FB_MAX_IMG_SIZE Then
+            If img.Height > FB_MAX_IMG_SIZE Or img.Width > FB_MAX_IMG_SIZE Then
                 'Need to reduce image size
                 Dim x As Double
                 Dim xX As Double = 1, xY As Double = 1
-                If img.Width > Me.FB_MAX_IMG_SIZE Then
-                    xX = Me.FB_MAX_IMG_SIZE / img.Width
+                If img.Width > FB_MAX_IMG_SIZE Then
+                    xX = FB_MAX_IMG_SIZE / img.Width
                 End If
-                If img.Height > Me.FB_MAX_IMG_SIZE Then
-                    xY = Me.FB_MAX_IMG_SIZE / img.Height
+                If img.Height > FB_MAX_IMG_SIZE Then
+                    xY = FB_MAX_IMG_SIZE / img.Height
                 End If
                 If xX < xY Then
                     x = xX
