@@ -105,10 +105,10 @@ Partial Public Class CFacebook
                                 "(SELECT page_id FROM page_admin WHERE uid = me())"
 
             p.Add("q", fql)
-            Dim _fb As Object = fb.Get("fql", p)
+            Dim _pages As Object = fb.Get("fql", p)
 
             Dim _Data As Newtonsoft.Json.Linq.JObject = _
-                Newtonsoft.Json.Linq.JObject.Parse(_fb.ToString)
+                Newtonsoft.Json.Linq.JObject.Parse(_pages.ToString)
 
             For Each _rec As Newtonsoft.Json.Linq.JProperty In _Data.Children
 
