@@ -71,7 +71,7 @@ Partial Class frmEdit
         'cmsRTF
         '
         Me.cmsRTF.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuRTFCut, Me.mnuRTFCopy, Me.mnuRTFPaste})
-        Me.cmsRTF.Name = "cmdRTF"
+        Me.cmsRTF.Name = "cmsRTF"
         Me.cmsRTF.Size = New System.Drawing.Size(145, 70)
         '
         'mnuRTFCut
