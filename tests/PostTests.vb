@@ -1,5 +1,5 @@
 ''' <summary>
-''' The posting jobs, through CFacebook as the start joins it, on the stand-in account.
+''' Posting to the wall and to pages, through CFacebook as the start joins it, on the stand-in account.
 ''' </summary>
 Public Class PostTests
 
